@@ -29,7 +29,7 @@ Public Class SquareForm
         BackColor = Color.White
         Opacity = 0.6
         MinimumSize = New Size(GRIP * 3, GRIP * 3)
-        DoubleBuffered = True
+        ResizeRedraw = True
 
         ContextMenuStrip = New ContextMenuStrip()
         Dim closeItem = New ToolStripMenuItem("閉じる")
@@ -64,11 +64,6 @@ Public Class SquareForm
         Using pen As New Pen(FRAME_COLOR, 2)
             e.Graphics.DrawRectangle(pen, 1, 1, ClientSize.Width - 2, ClientSize.Height - 2)
         End Using
-    End Sub
-
-    Protected Overrides Sub OnResize(e As EventArgs)
-        MyBase.OnResize(e)
-        Invalidate()
     End Sub
 
     Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
