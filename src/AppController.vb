@@ -92,8 +92,8 @@ Public Class AppController
             ' position of 810, 420.
             Dim screenSize = Screen.PrimaryScreen.WorkingArea
             guide.SetBounds(
-                screenSize.Width \ 2 - 150,
-                screenSize.Height \ 2 - 100,
+                screenSize.X + screenSize.Width \ 2 - 150,
+                screenSize.Y + screenSize.Height \ 2 - 100,
                 300, 200)
         End If
 

@@ -7,6 +7,8 @@ Imports System.Text.Json.Serialization
 ''' </summary>
 Public Class SettingsManager
     Private ReadOnly _settingsPath As String
+    ' Set when the last load found a file it could not read, so that no save overwrites it.
+    Private _unreadable As Boolean
 
     Sub New()
         Dim appFolder = Path.Combine(
@@ -18,6 +20,7 @@ Public Class SettingsManager
     End Sub
 
     Public Function LoadAllSquares() As Dictionary(Of String, SquareData)
+        _unreadable = False
         If Not File.Exists(_settingsPath) Then
             Return New Dictionary(Of String, SquareData)()
         End If
@@ -39,13 +42,14 @@ Public Class SettingsManager
             End If
             Return result
         Catch ex As Exception
+            _unreadable = True
             Return New Dictionary(Of String, SquareData)()
         End Try
     End Function
 
     ''' <summary>
     ''' Reads, changes and rewrites the whole file on every call, replacing any entry with the same
-    ''' id.
+    ''' id. A file that cannot be read is left as it is.
     ''' </summary>
     Public Sub SaveSquare(id As String, data As SquareData)
         Dim all = LoadAllSquares()
@@ -60,6 +64,7 @@ Public Class SettingsManager
     End Sub
 
     Private Sub WriteAll(all As Dictionary(Of String, SquareData))
+        If _unreadable Then Return
         Try
             Dim list = New List(Of SquareData)(all.Values)
             Dim options = New JsonSerializerOptions() With {.WriteIndented = True}

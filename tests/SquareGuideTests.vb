@@ -54,7 +54,7 @@ Public Class SquareGuideTests
 
     Private Shared Function DefaultBounds() As Rectangle
         Dim area = Screen.PrimaryScreen.WorkingArea
-        Return New Rectangle(area.Width \ 2 - 150, area.Height \ 2 - 100, 300, 200)
+        Return New Rectangle(area.X + area.Width \ 2 - 150, area.Y + area.Height \ 2 - 100, 300, 200)
     End Function
 
     Private Shared Function BoundsOf(data As SquareData) As Rectangle
