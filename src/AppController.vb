@@ -90,10 +90,10 @@ Public Class AppController
         Else
             ' Centres a 300x200 frame on the primary working area. For example, 1920x1040 gives a
             ' position of 810, 420.
-            Dim screenSize = Screen.PrimaryScreen.WorkingArea
+            Dim workingArea = Screen.PrimaryScreen.WorkingArea
             guide.SetBounds(
-                screenSize.X + screenSize.Width \ 2 - 150,
-                screenSize.Y + screenSize.Height \ 2 - 100,
+                workingArea.X + workingArea.Width \ 2 - 150,
+                workingArea.Y + workingArea.Height \ 2 - 100,
                 300, 200)
         End If
 
