@@ -104,8 +104,7 @@ Public Class AppController
         ' Exit_Click has already saved the state, so closing during exit skips the save.
         If Not _exiting Then
             Try
-                Dim c = CType(sender, SquareForm)
-                _settings.SaveSquare(GUIDE_ID, c.GetSquareData())
+                _settings.SaveSquare(GUIDE_ID, CType(sender, SquareForm).GetSquareData())
             Catch
             End Try
         End If
