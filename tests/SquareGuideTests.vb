@@ -3,9 +3,9 @@ Imports System.Reflection
 Imports Xunit
 
 ''' <summary>
-''' The jobs, run through AppController as Sub Main starts it, and the rules of squares.json. Each
-''' test gets its own application data folder ($XDG_CONFIG_HOME under Mono), and every program a
-''' test starts is ended through its 終了 item.
+''' What a user does, run through AppController as Sub Main starts it, and the rules of
+''' squares.json. Each test gets its own application data folder ($XDG_CONFIG_HOME under Mono), and
+''' every program a test starts is ended through its 終了 item.
 ''' </summary>
 Public Class SquareGuideTests
     Implements IDisposable
@@ -74,7 +74,7 @@ Public Class SquareGuideTests
     End Sub
 
     <Fact>
-    Public Sub J1_FirstStartShowsCentredFrameAndStoresIt()
+    Public Sub FirstStartShowsCentredFrameAndStoresIt()
         Dim app = Start()
 
         Assert.True(Tray(app).Visible)
@@ -88,7 +88,7 @@ Public Class SquareGuideTests
     End Sub
 
     <Fact>
-    Public Sub J2_StartPrefersMainElseAdoptsFirstEntry()
+    Public Sub StartPrefersMainElseAdoptsFirstEntry()
         WriteFile("[{""Id"":""a"",""X"":1,""Y"":2,""Width"":50,""Height"":60,""IsVisible"":true}," &
                   "{""Id"":""main"",""X"":30,""Y"":40,""Width"":120,""Height"":90,""IsVisible"":true}]")
         Dim app = Start()
@@ -107,7 +107,7 @@ Public Class SquareGuideTests
     End Sub
 
     <Fact>
-    Public Sub J3_TrayLeftClickShowsHiddenFrame()
+    Public Sub TrayLeftClickShowsHiddenFrame()
         WriteFile("[{""Id"":""main"",""X"":100,""Y"":120,""Width"":250,""Height"":150,""IsVisible"":false}]")
         Dim app = Start()
         Dim trayClick = GetType(AppController).GetMethod("TrayIcon_MouseClick", BindingFlags.NonPublic Or BindingFlags.Instance)
@@ -120,7 +120,7 @@ Public Class SquareGuideTests
     End Sub
 
     <Fact>
-    Public Sub J4_ExitSavesFrameAndRemovesIcon()
+    Public Sub ExitSavesFrameAndRemovesIcon()
         Dim app = Start()
         Guide().SetBounds(10, 20, 200, 100)
 
@@ -134,7 +134,7 @@ Public Class SquareGuideTests
     End Sub
 
     <Fact>
-    Public Sub J5_DraggingMovesAndResizesAndSavesAtOnce()
+    Public Sub DraggingMovesAndResizesAndSavesAtOnce()
         Start()
         Dim form = Guide()
         form.SetBounds(100, 100, 300, 200)
@@ -148,7 +148,7 @@ Public Class SquareGuideTests
     End Sub
 
     <Fact>
-    Public Sub J6_FrameClosedFromItsMenuStaysHidden()
+    Public Sub FrameClosedFromItsMenuStaysHidden()
         Dim app = Start()
         Guide().SetBounds(10, 20, 200, 100)
         Guide().ContextMenuStrip.Items(0).PerformClick()
